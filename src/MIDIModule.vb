@@ -34,7 +34,7 @@ Module MIDIModule
 
         Public Declare Auto Function midiInGetDevCaps Lib "winmm.dll" Alias "midiInGetDevCaps" (ByVal DeviceID As Integer, ByRef DevCaps As MIDIINCAPS, ByVal Size As Integer) As Integer
 
-        Public Declare Auto Function midiInOpen Lib "winmm.dll" Alias "midiInOpen" (ByRef DeviceHandle As Integer, ByVal DeviceID As Integer, ByVal CallbackPtr As [Delegate], ByVal Instance As Integer, ByVal CallbackFlags As Integer) As Boolean
+        Public Declare Auto Function midiInOpen Lib "winmm.dll" Alias "midiInOpen" (ByRef DeviceHandle As Integer, ByVal DeviceID As Integer, ByVal CallbackPtr As [Delegate], ByVal Instance As Integer, ByVal CallbackFlags As Integer) As Integer
 
         Public Declare Auto Function midiInClose Lib "winmm.dll" Alias "midiInClose" (ByVal DeviceHandle As Integer) As Integer
 
@@ -68,9 +68,9 @@ Module MIDIModule
 
         Public Declare Auto Function midiOutUnprepareHeader Lib "winmm.dll" Alias "midiOutUnprepareHeader" (ByVal Handle As Integer, ByRef Hdr As MIDIHDR, ByVal Size As Integer) As Integer
 
-        Public Declare Auto Function midiInGetErrorText Lib "winmm.dll" Alias "midiInGetErrorText" (ByVal ErrorCode As Integer, ByRef Text As String, ByVal TextLength As Integer) As Integer
+        Public Declare Auto Function midiInGetErrorText Lib "winmm.dll" Alias "midiInGetErrorText" (ByVal ErrorCode As Integer, ByVal Text As System.Text.StringBuilder, ByVal TextLength As Integer) As Integer
 
-        Public Declare Auto Function midiOutGetErrorText Lib "winmm.dll" Alias "midiOutGetErrorText" (ByVal ErrorCode As Integer, ByRef Text As String, ByVal TextLength As Integer) As Integer
+        Public Declare Auto Function midiOutGetErrorText Lib "winmm.dll" Alias "midiOutGetErrorText" (ByVal ErrorCode As Integer, ByVal Text As System.Text.StringBuilder, ByVal TextLength As Integer) As Integer
 
         ''' <summary>
         ''' Valid device IDs run from 0 to the count minus 1. A count of 0 means there are no ports.
@@ -136,10 +136,10 @@ Module MIDIModule
 
         Public Function GetErrorText(ByVal ErrorCode) As Object
             ' The buffer is sized before the call and its length is passed with it, so the text is
-            ' at most 128 characters. The result keeps its padding.
-            Dim errorText As String = Space(128)
+            ' at most 128 characters.
+            Dim errorText As New System.Text.StringBuilder(128)
             API.midiInGetErrorText(ErrorCode, errorText, 128)
-            Return errorText
+            Return errorText.ToString()
         End Function
     End Class
 
@@ -169,9 +169,9 @@ Module MIDIModule
         End Sub
 
         Public Function GetErrorText(ByVal ErrorCode) As Object
-            Dim errorText As String = Space(128)
+            Dim errorText As New System.Text.StringBuilder(128)
             API.midiOutGetErrorText(ErrorCode, errorText, 128)
-            Return errorText
+            Return errorText.ToString()
         End Function
     End Class
 
@@ -255,9 +255,9 @@ Module MIDIModule
         End Sub
 
         Public Function GetErrorText(ByVal ErrorCode) As Object
-            Dim errorText As String = Space(128)
+            Dim errorText As New System.Text.StringBuilder(128)
             API.midiOutGetErrorText(ErrorCode, errorText, 128)
-            Return errorText
+            Return errorText.ToString()
         End Function
     End Class
 
