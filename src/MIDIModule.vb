@@ -152,7 +152,7 @@ Module MIDIModule
             API.midiOutGetDevCaps(DeviceId, Info, Marshal.SizeOf(Info))
             ' With no callback and no flags, no notifications are sent. The result is 0 on
             ' success, and the handle is valid only then.
-            Return API.midiOutOpen(DeviceHandle, DeviceId, 0, 0, 0)
+            Return API.midiOutOpen(DeviceHandle, DeviceId, 0, 0, CALLBACK_NULL)
         End Function
 
         Public Sub Close()
